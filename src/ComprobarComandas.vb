@@ -11,7 +11,26 @@ Partial Public Class ComprobarComandas
     Public impTicket As String
     Public MostrarVisorCocina As Boolean
     Public Utilizaimpresora As Boolean
+    Public usarPreciosSalonesMesas As Boolean
 
+    Public Sub New(bd As ConexionNet)
+        Me.bd = bd
+        ConexionLocal = bd
+    End Sub
+
+    ''' <summary>
+    ''' Reads this terminal's row of PuntoVentaTerminal (the local database holds one).
+    ''' </summary>
+    Public Sub ObtenerTerminal()
+        Dim DtR As DataTableReader = bd.ConsultaBD_DataTableReader("select Terminal,IdTerminal,MostrarVisorCocina,UtilizaImpresora from PuntoVentaTerminal")
+        If DtR.Read Then
+            Terminal = IIf(IsDBNull(DtR("Terminal")), "", DtR("Terminal"))
+            idterminal = IIf(IsDBNull(DtR("IdTerminal")), "", DtR("IdTerminal"))
+            MostrarVisorCocina = IIf(IsDBNull(DtR("MostrarVisorCocina")), False, DtR("MostrarVisorCocina"))
+            Utilizaimpresora = IIf(IsDBNull(DtR("UtilizaImpresora")), False, DtR("UtilizaImpresora"))
+        End If
+        DtR.Close()
+    End Sub
 
     ''' <summary>
     ''' Looks up the printer for a ticket type. It returns "" when no row matches, and then leaves

@@ -6,10 +6,7 @@ Imports Newtonsoft.Json
 
 Partial Public Class ProcesarComanda
     Dim bd As ConexionNet
-    Public disco_num As String
     Public procesador As String
-    Public MostrarVisorCocina As Boolean
-    Public Utilizaimpresora As Boolean
 
 #Region "IMPRESION"
     Public Sub ImprimirPedido(ByVal numVenta As String, ByVal numDecimales As String, ByVal codMesa As String, ByVal nomMesa As String, ByVal nomSalon As String, ByVal nomEmpleado As String)

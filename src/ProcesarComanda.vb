@@ -2,14 +2,16 @@ Imports UtilidadesNet
 Imports DisenoTicket
 
 Partial Public Class ProcesarComanda
+    Inherits ComprobarComandas
 
     Dim conexionBD As ConexionNet
-    Public Terminal As String
-    Public numCaracteres_ImpTicket As String
-    Public idterminal As String
-    Public secuenciaCorte As String
-    Public puerto As String
-    Public impTicket As String
+    Public PERMITIR_SELECCION_CAMARERO_COMANDA As Boolean
+
+    Public Sub New(bd As ConexionNet)
+        MyBase.New(bd)
+        conexionBD = bd
+        Me.bd = bd
+    End Sub
 
 #Region "funciones generales"
 
