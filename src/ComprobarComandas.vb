@@ -89,7 +89,7 @@ Partial Public Class ComprobarComandas
         ' the returned font is discarded.
         impTicket = obtenerImpresora(bd, 1, "", numCaracteres_ImpTicket)
         Dim numdecimales As Integer = obtenerNumdecimales()
-        Dim DtR As DataTableReader = bd.ConsultaBD_DataTableReader("select * from ventasPreticket")
+        Dim DtR As DataTableReader = bd.ConsultaBD_DataTableReader("select * from ventasPreticket where impresa=0")
         While DtR.Read
             ' An empty printer name, or one containing "videos" in any case, skips the row, and it
             ' is not marked as printed.
@@ -101,7 +101,7 @@ Partial Public Class ComprobarComandas
                 End If
                 ' Marking runs even when no sale header was found (numVenta <= 0), so such rows
                 ' are not retried.
-                bd.Update_BD_Local("ventasPreticket", "impresa", "", False, "update ventasPreticket set impresa=1 where numVenta=" & DtR("numVenta"))
+                bd.Update_BD_Local("ventasPreticket", "impresa=1", "", False, "numVenta=" & DtR("numVenta"))
             End If
         End While
     End Sub
@@ -144,7 +144,7 @@ Partial Public Class ComprobarComandas
             ' Called only for its side effects: it sets line width, cut sequence and port from the
             ' "F" ticket printer. Every zone printer below reuses that width.
             obtenerImpresora("F", numCaracteres_ImpTicket)
-            Dim Consulta As String = "select comandastickets.campoTexto,impresoras.CaracteresLineaPapel,puertoTerminales.secuenciaCorte,puertoTerminales.puerto " &
+            Dim Consulta As String = "select comandastickets.campoTexto,comandastickets.Zona,comandastickets.textoSalas,impresoras.CaracteresLineaPapel,puertoTerminales.secuenciaCorte,puertoTerminales.puerto " &
             "from comandastickets LEFT JOIN Impresoras on comandastickets.idImpresora=Impresoras.idImpresora " &
             "LEFT JOIN TerminalesPuertos on Impresoras.idImpresora=TerminalesPuertos.idimpresora " &
             "LEFT JOIN PuertoTerminales on (TerminalesPuertos.puerto=PuertoTerminales.idPuerto and TerminalesPuertos.terminal=PuertoTerminales.idterminal) " &

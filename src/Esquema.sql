@@ -61,7 +61,7 @@ CREATE TABLE VentasPDCabecera (NumVentaPD INTEGER, DescuentoImporteTotal REAL, I
 CREATE TABLE VentasPDTotales (NumVentaPD INTEGER, ImporteDescuentosTotal REAL, ImporteIVAIncluido REAL,
   ImporteServicios REAL, ImporteRecargos REAL);
 CREATE TABLE ventas_detalle (numventa INTEGER, codterminal TEXT, enviococina TEXT, codzona INTEGER, cantidad REAL,
-  ranurapago TEXT);
+  ranurapago TEXT, impreso INTEGER DEFAULT 0);
 CREATE TABLE venta_envios (numventa INTEGER, idenvio INTEGER);
 CREATE TABLE check_Impresoras (accion TEXT, copias INTEGER);
 CREATE TABLE venta (IDVENTA INTEGER, IDPROCESADO INTEGER, RECIBIENDO INTEGER, MIDIENDO INTEGER, MESA INTEGER,

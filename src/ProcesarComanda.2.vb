@@ -92,7 +92,7 @@ Partial Public Class ProcesarComanda
 
     Function continuarImprimiendo(ByVal numventa As Integer, ByVal codzona As Long) As Boolean
         continuarImprimiendo = False
-        Dim consulta As String = "select count(*) as 'pendientes_imprimir' from ventas_detalle where numventa=" & numventa & " and codzona=" & codzona
+        Dim consulta As String = "select count(*) as 'pendientes_imprimir', sum(impreso) as 'impresos' from ventas_detalle where numventa=" & numventa & " and codzona=" & codzona
         Dim tabla As DataTableReader
         tabla = bd.ConsultaBD_DataTableReader(consulta)
         Do While tabla.Read

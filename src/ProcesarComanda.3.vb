@@ -7,7 +7,7 @@ Partial Public Class ProcesarComanda
         Dim numDecimales As Integer
         numDecimales = obtenerNumdecimales()
         Dim sql As String
-        sql = "select IDVENTA, IDPROCESADO, RECIBIENDO, MIDIENDO, MESA, IDSALON, DESCRIPCION1, IDSITUACION, IMPRESA, MOVIL from venta  where  IDSITUACION = 0 AND MOVIL  = 1"
+        sql = "select IDVENTA, IDPROCESADO, RECIBIENDO, MIDIENDO, MESA, IDSALON, DESCRIPCION1, IDSITUACION, IMPRESA, MOVIL from venta  where  IDSITUACION = 0 AND MOVIL  = 1 AND IMPRESA = 0"
         Dim dRjEntradas = bd.ConsultaBD_DataTableReader(sql)
         While dRjEntradas.Read()
             Dim numpedido As String

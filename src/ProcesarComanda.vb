@@ -16,7 +16,7 @@ Partial Public Class ProcesarComanda
 #Region "funciones generales"
 
     Public Function obtenerImpresora(Tipo As String, ByRef numCaracteres As Integer) As String
-        Dim cadenaSelect As String = "SELECT ImprimirEn,NumCaracteres,SecuenciaCorte,Puerto FROM PuntoVentaZona WHERE Terminal=" & Tipo & "1"
+        Dim cadenaSelect As String = "SELECT ImprimirEn,NumCaracteres,SecuenciaCorte,Puerto FROM PuntoVentaZona WHERE Terminal='" & Replace(Tipo, "'", "''") & "'"
         Dim modelo As DataTableReader
         modelo = conexionBD.ConsultaBD_DataTableReader(cadenaSelect)
         obtenerImpresora = ""
@@ -30,7 +30,7 @@ Partial Public Class ProcesarComanda
     End Function
 
     Public Function obtenerImpresora(bd As ConexionNet, zona As Long, ByRef fuente As String, ByRef numCaracteres As Integer) As String
-        Dim cadenaSelect As String = "SELECT ImprimirEn,Fuente,NumCaracteres,SecuenciaCorte,Puerto FROM PuntoVentaZona WHERE Zona=" & zona & " AND Terminal=" & Terminal & "1"
+        Dim cadenaSelect As String = "SELECT ImprimirEn,Fuente,NumCaracteres,SecuenciaCorte,Puerto FROM PuntoVentaZona WHERE Zona=" & zona & " AND Terminal='" & Replace(Terminal, "'", "''") & "'"
         fuente = "TITULO"
         Dim modelo As DataTableReader
         modelo = bd.ConsultaBD_DataTableReader(cadenaSelect)
@@ -70,7 +70,7 @@ Partial Public Class ProcesarComanda
                         impresora.ImprimirTicket(impTicket, numCaracteres_ImpTicket, NumVentaPD, "", "", secuenciaCorte, puerto, True, False, False)
                     Next
                 End If
-                conexionBD.Update_BD_Local("Documento", "Enviado", "", False, "1" & reader("NumVentaPD") & "1", False, "", "", "", -1)
+                conexionBD.Update_BD_Local("Documento", "Enviado='1'", "", False, "NumVentaPD=" & reader("NumVentaPD") & " AND TipoDocumento='PreTicket'", False, "", "", "", -1)
             End If
         End While
 
@@ -106,7 +106,7 @@ Partial Public Class ProcesarComanda
                     Dim impresora As New Imprimir(conexionBD, idterminal, numdecimales, -1, 1, False)
                     impresora.ImpresionRecordatorioCocina(numCaracteres_ImpTicket, NumVentaPD, numdecimales, impTicket, reader("NumVentaPD"), -1, "", "")
                 End If
-                conexionBD.Update_BD_Local("Documento", "Enviado", "", False, "1" & reader("NumVentaPD") & "", False, "", "", "", -1)
+                conexionBD.Update_BD_Local("Documento", "Enviado='1'", "", False, "NumVentaPD=" & reader("NumVentaPD") & " AND TipoDocumento='ImpRecordatorio'", False, "", "", "", -1)
             End If
         End While
 
