@@ -41,14 +41,14 @@ Partial Public Class ComprobarComandas
                     lvLinea = lvLinea & ChrW(34) & "IdCamarero" & ChrW(34) & ":" & ObtenerCodCamarero(bd, numventa) & ","
                     lvLinea = lvLinea & ChrW(34) & "IdSalon" & ChrW(34) & ":" & ObtenerCodSalon(bd, numventa) & ","
 
-                    bd.Insert_BD_Local("TEMPORAL_JSON", lvLinea, "", False, "")
+                    bd.Insert_BD_Local("TEMPORAL_JSON", "LINEA='" & Replace(lvLinea, "'", "''") & "'", "", False, "")
                 End If
                 Dim li As Integer = bd.Update_BD_Local("venta_tmp_cocina", "entregado = " & registros_det("Unidades") & " ", "", False, "WHERE IDVENTA = " & CStr(numventa) & " AND IDLINEA = " & registros_det("IDLINEA") & " ", False, "", "", "", -1)
 
                 bd.GrabacionBD("INSERT INTO TEMPORAL_JSON(LINEA) " &
-                                             "VALUES(" & "{" & ChrW(34) & "IdEnvio" & ChrW(34) & ":" & CStr(ind) & "," & ChrW(34) & "Codigo" & ChrW(34) & ":" & lvCodigo & "," & ChrW(34) & "Descripcion" &
-                                                ChrW(34) & ":" & ChrW(34) & nomzona & ChrW(34) & "," & ChrW(34) & "Unidades" & ChrW(34) & ":" & CStr(lvCopias) & "," & CStr(numventa) & "," & registros_det("IDLINEA") & "," &
-                                                codzona & "," & lvId & "}")
+                                             "VALUES('" & "{" & ChrW(34) & "IdEnvio" & ChrW(34) & ":" & CStr(ind) & "," & ChrW(34) & "Codigo" & ChrW(34) & ":" & lvCodigo & "," & ChrW(34) & "Descripcion" &
+                                                ChrW(34) & ":" & ChrW(34) & Replace(nomzona, "'", "''") & ChrW(34) & "," & ChrW(34) & "Unidades" & ChrW(34) & ":" & CStr(lvCopias) & "," & CStr(numventa) & "," & registros_det("IDLINEA") & "," &
+                                                codzona & "," & lvId & "}')")
                 contLineas = contLineas + 1
             End If
         End While
