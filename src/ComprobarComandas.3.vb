@@ -59,17 +59,17 @@ Partial Public Class ComprobarComandas
         Dim readerSql As DataTableReader
         Dim mesa As Long = -1
         Dim nombremesa As String = ""
-        readerSql = bd.ConsultaBD_DataTableReader("SELECT id, receta,imprimir,codigo_mesa,cantidad,codEmp,NVenta  FROM venta_tactil")
+        readerSql = bd.ConsultaBD_DataTableReader("SELECT id, receta,imprimir,codigo_mesa,cantidad,codEmp,NVenta,codCliente,obs,nombre  FROM venta_tactil")
         Do While (readerSql.Read)
             Dim id As Long = IIf(IsDBNull(readerSql("id")), 0, readerSql("id"))
             Dim receta As String = IIf(IsDBNull(readerSql("receta")), "", readerSql("receta"))
-            readerTemp = bd.ConsultaBD_DataTableReader("SELECT TOP 1 emp_descrip from empresas_principales where codigo=" & readerSql("NVenta"))
+            readerTemp = bd.ConsultaBD_DataTableReader("SELECT TOP 1 emp_descrip,identidad from empresas_principales where codigo=" & readerSql("NVenta"))
             Dim padre As Long = 1
             If readerTemp.Read Then
 
                 Dim mensaje As String
                 mensaje = "n_cliente =  '" & TextoSQL(readerSql("codCliente")) & "', "
-                mensaje = mensaje & "emp_desc = '" & TextoSQL(readerSql("emp_descrip")) & "', "
+                mensaje = mensaje & "emp_desc = '" & TextoSQL(readerTemp("emp_descrip")) & "', "
                 mensaje = mensaje & "fecha_factura =  " & "'" & Date.Now.ToShortDateString & "', "
                 mensaje = mensaje & "hora_factura =  '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', "
                 mensaje = mensaje & "imprimir = 1" & ", "
@@ -94,7 +94,7 @@ Partial Public Class ComprobarComandas
                 sSQL = "n_pedido = '" & padre & "', "
                 sSQL = sSQL & "fecha_factura = '" & Date.Now.ToShortDateString & "', "
                 sSQL = sSQL & "sw_traspaso = 0, "
-                sSQL = sSQL & "n_venta = " & readerSql("NVenta") & "', "
+                sSQL = sSQL & "n_venta = " & readerSql("NVenta") & ", "
                 sSQL = sSQL & "nombre_mesa = '" & TextoSQL(readerSql("nombre")) & "', "
                 sSQL = sSQL & "cod_emp = '" & TextoSQL(readerSql("codEmp")) & "', "
                 sSQL = sSQL & "n_cliente = '" & TextoSQL(readerSql("codCliente")) & "', "

@@ -111,7 +111,7 @@ Partial Public Class ComprobarComandas
         Dim slash As String = "</>"
         Dim Consulta As String
         ' With no detail rows, SUM returns NULL, which is written as 0 below.
-        Consulta = "select SUM(base1) base1" & tags & ",SUM(iva1) iva1" & tags & ",SUM(total1) total1" & tags & ",SUM(Base2) base2" & tags & ",SUM(Iva2) iva2" & tags & ",SUM(total2) total2,SUM(Base3) base3,SUM(iva3) iva3,SUM(total3) total3,SUM(propina) as propina" & slash & " from detallesventas where numVenta=" & NumVentaPD
+        Consulta = "select SUM(base1) base1,SUM(iva1) iva1,SUM(total1) total1,SUM(Base2) base2,SUM(Iva2) iva2,SUM(total2) total2,SUM(Base3) base3,SUM(iva3) iva3,SUM(total3) total3,SUM(propina) as propina from detallesventas where numVenta=" & NumVentaPD
         Dim DtR As DataTableReader = bd.ConsultaBD_DataTableReader(Consulta)
         If DtR.Read Then
             ' oRegs is a run of "<>field</>value" pairs, e.g. "<>Base1</>10.5<>iva1</>2.2". Values
@@ -121,14 +121,14 @@ Partial Public Class ComprobarComandas
             oRegs = oRegs & "<>total1</>" & IIf(IsDBNull(DtR("total1")), 0, DtR("total1")) & ""
             oRegs = oRegs & "<>Base2</>" & IIf(IsDBNull(DtR("base2")), 0, DtR("base2")) & ""
 
-            bd.Update_BD_Local("VentasPendientes", oRegs, "", False, "update VentasPendientes set regs='' where numVenta=" & NumVentaPD)
+            bd.Update_BD_Local("VentasPendientes", oRegs, "", False, "numVenta=" & NumVentaPD)
         Else
             Dim oRegs As String = "<>Base1</>" & 0 & ""
             oRegs = oRegs & "<>iva1</>" & 0 & ""
             oRegs = oRegs & "<>total1</>" & 0 & ""
             oRegs = oRegs & "<>Base2</>" & 0 & ""
 
-            bd.Update_BD_Local("VentasPendientes", oRegs, "", False, "update VentasPendientes set regs='' where numVenta=" & NumVentaPD)
+            bd.Update_BD_Local("VentasPendientes", oRegs, "", False, "numVenta=" & NumVentaPD)
         End If
         DtR.Close()
     End Sub

@@ -37,7 +37,7 @@ Partial Public Class ProcesarComanda
                 Dim qry As String
                 If PERMITIR_SELECCION_CAMARERO_COMANDA Then
                     'Se Actualiza Campos de Unidades, total y ImporteSinIVA del DetalleFacturaTemp   
-                    Dim precioSalon As Double = ObtenerPrecioSalon(rdoFacturaTemp.Item("codigo"), codSalon)
+                    Dim precioSalon As Double = ObtenerPrecioSalon(drDetalleComandaTemp.Item("codigo"), codSalon)
                     If precioSalon = -1 Then
                         If impuestoIncluido Then
                             Dim prec As Double = If(IsDBNull(drDetalleComandaTemp.Item("precio")), 0, drDetalleComandaTemp.Item("precio"))
@@ -93,7 +93,7 @@ Partial Public Class ProcesarComanda
                     End If
                 End If
                 Dim res As Integer = GFunciones.Update_BD_Local("detallefacturatemp", qry, "", False, "numventadetallefacturatemp = '" & numventa & "' AND idallineadtallefactemp = '" & drDetalleComandaTemp.Item("codigo") & "'" & " AND idmesadetallefacturatemp=" & drDetalleComandaTemp.Item("codmesa"), False, "", "", "", -1)
-                Dim result = GFunciones.GrabacionBD("DELETE FROM detallefacturatemp WHERE idmesadetallefacturatemp = '" & drDetalleComandaTemp.Item("codmesa") & "' AND idlineadetallefacturatemp <> '" & drDetalleComandaTemp.Item("id") & "' AND idallineadtallefactemp= '" & drDetalleComandaTemp.Item("codigo") & "'")
+                Dim result = GFunciones.GrabacionBD("DELETE FROM detallefacturatemp WHERE idmesadetallefacturatemp = '" & drDetalleComandaTemp.Item("codmesa") & "' AND idlineadetallefacturatemp <> '" & drDetalleComandaTemp.Item("codcomandaactualdetallecomandatemp") & "' AND idallineadtallefactemp= '" & drDetalleComandaTemp.Item("codigo") & "'")
             Else
                 'Se  Inserta Nuevo Registro en DetalleFacturaTemp   
                 Dim sql As String = ""
@@ -171,7 +171,7 @@ Partial Public Class ProcesarComanda
                 sql += "zonadetallefacturatemp = '" & obtenerZonaXcodigo(drDetalleComandaTemp.Item("codigo")) & "', "
 
                 GFunciones.Insert_BD_Local("detallefacturatemp", sql, "", False, "")
-                Dim result = GFunciones.GrabacionBD("DELETE FROM detallefacturatemp WHERE idmesadetallefacturatemp = '" & drDetalleComandaTemp.Item("codmesa") & "' AND idalineascomandadetallefacturatemp <> '" & drDetalleComandaTemp.Item("id") & "' AND idallineadtallefactemp = '" & drDetalleComandaTemp.Item("codigo") & "'")
+                Dim result = GFunciones.GrabacionBD("DELETE FROM detallefacturatemp WHERE idmesadetallefacturatemp = '" & drDetalleComandaTemp.Item("codmesa") & "' AND idalineascomandadetallefacturatemp <> '" & drDetalleComandaTemp.Item("idlineacomanda") & "' AND idallineadtallefactemp = '" & drDetalleComandaTemp.Item("codigo") & "'")
             End If
             rdoFacturaTemp.Close()
         End While

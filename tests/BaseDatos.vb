@@ -22,10 +22,11 @@ Public MustInherit Class BaseDatos
         Next
     End Sub
 
-    ''' <summary>The first value of the query's first row, as invariant text ("" for NULL).</summary>
+    ''' <summary>The query's first row as invariant text, its values joined by "|" ("" for NULL).</summary>
     Protected Function Valor(consulta As String) As String
         Dim r = bd.ConsultaBD_DataTableReader(consulta)
-        Return If(r.Read(), Convert.ToString(r(0), Globalization.CultureInfo.InvariantCulture), Nothing)
+        If Not r.Read() Then Return Nothing
+        Return String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r(i), Globalization.CultureInfo.InvariantCulture)))
     End Function
 
     ''' <summary>The lines printed since the last call.</summary>
