@@ -12,7 +12,7 @@ Partial Public Class ComprobarComandas
                                            Optional ByVal codEmpleadoElimina As Long = -1)
         Dim FechaVenta As Date = AsignarDiaVenta(bd, identificador)
         Dim dt As DataTableReader
-        dt = bd.ConsultaBD_DataTableReader("SELECT * FROM TICKETS_TEMP_ANULADOS WHERE CAB_CODEMPRESA=" & NumFactura)
+        dt = bd.ConsultaBD_DataTableReader("SELECT * FROM TICKETS_TEMP_CABECERA WHERE CAB_CODEMPRESA=" & NumFactura)
         If dt.Read() Then
             Dim SQL As String
             SQL = "INSERT INTO " & "TICKETS_TEMP_ANULADOS" & " VALUES( " & "'" & dt("CAB_CODEMPRESA") & "'"
@@ -42,8 +42,8 @@ Partial Public Class ComprobarComandas
             SQL = SQL + ", '" & dt("IMPORTE_IVA") & "'"
             SQL = SQL + ", ''"
             SQL = SQL + ", ''"
-            SQL = SQL + ", '" & IIf(IsDBNull(dt("CAB_CAMBIO")), "", dt("CAB_CAMBIO")) & "'"
-            bd.Insert_BD_Local("TICKETS_TEMP_ANULADOS", SQL, "", False, "")
+            SQL = SQL + ", '" & IIf(IsDBNull(dt("CAB_CAMBIO")), "", dt("CAB_CAMBIO")) & "')"
+            bd.GrabacionBD(SQL)
         End If
         dt.Close()
     End Sub

@@ -34,9 +34,14 @@ CREATE TABLE cola_comanda (codventa_cabecera INTEGER, UNI_SERVIDAS REAL DEFAULT 
 CREATE TABLE envio_impre (num_pedido INTEGER);
 CREATE TABLE idpedidos (num_pedido INTEGER, articulo INTEGER);
 CREATE TABLE comanda_plato_temp (id_comanda INTEGER, codigo_plato INTEGER, empresa_plato INTEGER, linea INTEGER,
-  modificadores_plato TEXT, modificadores_plato2 TEXT, caja_abierta INTEGER, usuario_plato TEXT);
+  modificadores_plato TEXT, modificadores_plato2 TEXT, caja_abierta INTEGER, usuario_plato TEXT, precio_plato REAL,
+  preunitlibre_plato INTEGER DEFAULT 0, invitacion_plato INTEGER DEFAULT 0, cantidad_plato REAL, tipoiva_plato INTEGER,
+  canser_plato REAL DEFAULT 0, mesa_plato INTEGER, terminal_plato TEXT);
 CREATE TABLE anulacion_comandas (id_comanda INTEGER, codigo_plato INTEGER, empresa_plato INTEGER, linea INTEGER,
-  modificadores_plato TEXT, modificadores_plato2 TEXT, caja_abierta INTEGER, usuario_plato TEXT);
+  modificadores_plato TEXT, modificadores_plato2 TEXT, caja_abierta INTEGER, precio_plato REAL,
+  preunitlibre_plato INTEGER, invitacion_plato INTEGER, usuario_plato TEXT, cantidad_plato REAL, tipoiva_plato INTEGER,
+  canser_plato REAL, mesa_plato INTEGER, tipolinea_plato INTEGER, fechaanulacion_plato TEXT, horaanulacion_plato TEXT,
+  terminal_plato TEXT, estado_plato INTEGER);
 CREATE TABLE camareros (codigo TEXT, HoraInicio TEXT, HoraFin TEXT);
 CREATE TABLE TICKETS_TEMP_CABECERA (CAB_CODEMPRESA INTEGER, CAB_CODMESA INTEGER, CAB_IMPORTE REAL DEFAULT 0,
   CAB_IMPORTE_COBRADO REAL DEFAULT 0, CAB_CODTIENDA INTEGER, CAB_CODCOMANDA INTEGER, CAB_HORA_COBRADO TEXT, CAB_PAX INTEGER,

@@ -106,7 +106,7 @@ Partial Public Class ProcesarComanda
             sqllog &= "Estado=0"
 
             ' One retry row per cancelled line.
-            bd.Insert_BD_Local("tbErrores", sqllog, "", False, "")
+            bd.Insert_BD_Local("tbErrores", "Sentencia='" & Replace(sqllog, "'", "''") & "'", "", False, "")
         End While
 
         dt_reader_det.Close()
