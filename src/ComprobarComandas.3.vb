@@ -12,6 +12,7 @@ Partial Public Class ComprobarComandas
 
             precio = IIf(IsDBNull(readerTemp2("zona")), 4, readerTemp2("zona"))
         End If
+        readerTemp2.Close()
 
         Return precio
 

@@ -51,6 +51,7 @@ Partial Public Class ComprobarComandas
             If Not IsDBNull(drc!HoraInicio) Then hora1 = CDate(drc!HoraInicio).Hour
             If Not IsDBNull(drc!HoraFin) Then hora2 = CDate(drc!HoraFin).Hour
         End If
+        drc.Close()
         If hora1 > hora2 Then
             If horaactual < hora2 Then
                 fecha = fecha.AddDays(-1)

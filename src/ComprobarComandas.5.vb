@@ -69,6 +69,7 @@ Partial Public Class ComprobarComandas
         If dt.Read Then
             obtenernumventaCabecera = dt("CAB_CODEMPRESA")
         End If
+        dt.Close()
 
     End Function
 

@@ -127,6 +127,7 @@ Partial Public Class ComprobarComandas
                 ret = CStr(dr("NUM_MESA"))
             End If
         End If
+        dr.Close()
         Return ret
     End Function
 

@@ -104,6 +104,7 @@ Partial Public Class ComprobarComandas
                 bd.Update_BD_Local("ventasPreticket", "impresa=1", "", False, "numVenta=" & DtR("numVenta"))
             End If
         End While
+        DtR.Close()
     End Sub
 
     Sub ActualizarTotalesCabecera(NumVentaPD As Long)
@@ -120,6 +121,12 @@ Partial Public Class ComprobarComandas
             oRegs = oRegs & "<>iva1</>" & IIf(IsDBNull(DtR("iva1")), 0, DtR("iva1")) & ""
             oRegs = oRegs & "<>total1</>" & IIf(IsDBNull(DtR("total1")), 0, DtR("total1")) & ""
             oRegs = oRegs & "<>Base2</>" & IIf(IsDBNull(DtR("base2")), 0, DtR("base2")) & ""
+            oRegs = oRegs & "<>iva2</>" & IIf(IsDBNull(DtR("iva2")), 0, DtR("iva2")) & ""
+            oRegs = oRegs & "<>total2</>" & IIf(IsDBNull(DtR("total2")), 0, DtR("total2")) & ""
+            oRegs = oRegs & "<>Base3</>" & IIf(IsDBNull(DtR("base3")), 0, DtR("base3")) & ""
+            oRegs = oRegs & "<>iva3</>" & IIf(IsDBNull(DtR("iva3")), 0, DtR("iva3")) & ""
+            oRegs = oRegs & "<>total3</>" & IIf(IsDBNull(DtR("total3")), 0, DtR("total3")) & ""
+            oRegs = oRegs & "<>propina</>" & IIf(IsDBNull(DtR("propina")), 0, DtR("propina")) & ""
 
             bd.Update_BD_Local("VentasPendientes", oRegs, "", False, "numVenta=" & NumVentaPD)
         Else

@@ -6,7 +6,8 @@ CREATE TABLE PuertoTerminales (idPuerto INTEGER, idterminal TEXT, secuenciaCorte
 CREATE TABLE ventasPreticket (numVenta INTEGER, impresa INTEGER DEFAULT 0);
 CREATE TABLE detallesventas (numVenta INTEGER, base1 REAL, iva1 REAL, total1 REAL, base2 REAL, iva2 REAL, total2 REAL,
   base3 REAL, iva3 REAL, total3 REAL, propina REAL);
-CREATE TABLE VentasPendientes (numVenta INTEGER, Base1 REAL, iva1 REAL, total1 REAL, Base2 REAL);
+CREATE TABLE VentasPendientes (numVenta INTEGER, Base1 REAL, iva1 REAL, total1 REAL, Base2 REAL, iva2 REAL, total2 REAL,
+  Base3 REAL, iva3 REAL, total3 REAL, propina REAL);
 CREATE TABLE temporalTeclasEspeciales_PedidoMovil2 (codComandaCab INTEGER, codigoArticulo TEXT, referencia TEXT,
   descripcionArticulo TEXT, pvp REAL, impuesto REAL, unidades REAL, numventa INTEGER, codMesa INTEGER, codSalon INTEGER,
   codCamarero INTEGER, fecha TEXT, hora TEXT, observaciones TEXT, codFamilia INTEGER, codSubfamilia INTEGER, orden INTEGER,

@@ -43,6 +43,7 @@ Partial Public Class ProcesarComanda
                 ret = CStr(dr("NOM_SALON"))
             End If
         End If
+        dr.Close()
         Return ret
     End Function
 
@@ -54,6 +55,7 @@ Partial Public Class ProcesarComanda
         If dr.Read Then
             impuestoIncluido = CBool(dr("NUMERIC_VAL"))
         End If
+        dr.Close()
         Return impuestoIncluido
     End Function
 
