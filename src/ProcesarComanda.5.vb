@@ -82,9 +82,9 @@ Partial Public Class ProcesarComanda
         Dim dt_reader_det As DataTableReader = bd.ConsultaBD_DataTableReader(sql)
         While dt_reader_det.Read
 
-            sqllog = "INSERT INTO Lineas_movimientos_anuladas SET Usuario=" & dt_reader_det.Item("Usuario") & ","
-            sqllog = sqllog & "Fecha=" & dt_reader_det.Item("Fecha") & ","
-            sqllog = sqllog & "Hora=" & dt_reader_det.Item("Hora") & ","
+            sqllog = "INSERT INTO Lineas_movimientos_anuladas SET Usuario='" & dt_reader_det.Item("Usuario") & "',"
+            sqllog = sqllog & "Fecha='" & dt_reader_det.Item("Fecha") & "',"
+            sqllog = sqllog & "Hora='" & dt_reader_det.Item("Hora") & "',"
             sqllog = sqllog & "Venta=" & dt_reader_det.Item("Venta") & ","
             sqllog = sqllog & "Cen_Pro=" & dt_reader_det.Item("Cen_pro") & ","
             sqllog = sqllog & "Linea=" & dt_reader_det.Item("Linea") & ","
@@ -100,9 +100,9 @@ Partial Public Class ProcesarComanda
             sqllog = sqllog & "CanSer=" & dt_reader_det.Item("CanSer") & ","
             sqllog = sqllog & "Mesa=" & dt_reader_det.Item("Mesa") & ","
             sqllog &= "TipoLinea=0,"
-            sqllog = sqllog & "FechaAnulacion=" & Date.Now.ToShortDateString() & ","
-            sqllog = sqllog & "HoraAnulacion=" & Date.Now.ToShortTimeString() & ","
-            sqllog = sqllog & "Terminal=" & dt_reader_det.Item("Terminal") & ","
+            sqllog = sqllog & "FechaAnulacion='" & Date.Now.ToShortDateString() & "',"
+            sqllog = sqllog & "HoraAnulacion='" & Date.Now.ToShortTimeString() & "',"
+            sqllog = sqllog & "Terminal='" & dt_reader_det.Item("Terminal") & "',"
             sqllog &= "Estado=0"
 
             ' One retry row per cancelled line.
@@ -140,6 +140,7 @@ Partial Public Class ProcesarComanda
             End If
 
         End If
+        dt_reader.Close()
 
 
         ' With the defaults (end 4, start 3), a sale at 02:30 is dated the previous day, and one

@@ -47,9 +47,10 @@ Public Class AnulacionTests
             "(6, 101, 2, 1, 'Ana', '2026-12-15', '10:00', 1, 0, 0, 1, 1, 10, 0, 4, 'T1')",
             "insert into MOVIMIENTOS values (5), (6)", "insert into Lineas_Movimientos_Cerrados values (5), (6)", "insert into Lineas_Movimientos_Auxiliar values (5), (6)")
         procesar.BorrarVentaTemporal(bd, 5, "1")
-        Assert.Equal("INSERT INTO Lineas_movimientos_anuladas SET Usuario=Ana,Fecha=2026-12-15,Hora=10:00,Venta=101,Cen_Pro=1,Linea=1,Numero_Factura=5,CodEmp=2," &
-                     "PreUnitLibre=0,Invitacion=-1,Precio=3.5,Cantidad=2,TipoIva=21,CanSer=1,Mesa=3,TipoLinea=0,FechaAnulacion=" & Date.Today.ToShortDateString() & ",",
-                     Valor("select substr(Sentencia, 1, instr(Sentencia, 'HoraAnulacion') - 1) from tbErrores"))
+        Assert.Equal("INSERT INTO Lineas_movimientos_anuladas SET Usuario='Ana',Fecha='2026-12-15',Hora='10:00',Venta=101,Cen_Pro=1,Linea=1,Numero_Factura=5,CodEmp=2," &
+                     "PreUnitLibre=0,Invitacion=-1,Precio=3.5,Cantidad=2,TipoIva=21,CanSer=1,Mesa=3,TipoLinea=0,FechaAnulacion='" & Date.Today.ToShortDateString() & "',HoraAnulacion='",
+                     Valor("select substr(Sentencia, 1, instr(Sentencia, 'HoraAnulacion') + 14) from tbErrores"))
+        Assert.EndsWith("',Terminal='T1',Estado=0", Valor("select Sentencia from tbErrores where rowid=1"))
         Assert.Contains(",Precio=0,", Valor("select Sentencia from tbErrores where rowid=2"))
         Assert.Equal("2", Valor("select count(*) from tbErrores"))
         Assert.Equal("5", Valor("select CAB_CODEMPRESA from TICKETS_TEMP_ANULADOS"))
