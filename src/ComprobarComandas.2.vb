@@ -11,7 +11,7 @@ Partial Public Class ComprobarComandas
             If usarPreciosSalonesMesas Then
                 Dim precioCajaSalon As Double = ObtenerPrecioSalon(DTRDetalleFacturaTemporal.Item("referencia"), codSalon)
                 If precioCajaSalon > -1 Then
-                    consulta = "SELECT * FROM DetalleFactura Where codArticulo='" & precioCajaSalon.ToString.Replace("'", "''") & "' and numventa=" & numventa & " and codComanda='" & DTRDetalleFacturaTemporal.Item("referencia").ToString.Replace("'", "''") & "'"
+                    consulta = "SELECT * FROM DetalleFactura Where codArticulo='" & DTRDetalleFacturaTemporal.Item("codigoArticulo").ToString.Replace("'", "''") & "' and numventa=" & numventa & " and codComanda='" & DTRDetalleFacturaTemporal.Item("referencia").ToString.Replace("'", "''") & "'"
                 End If
             End If
 
@@ -25,24 +25,24 @@ Partial Public Class ComprobarComandas
                         precioCajaSalon = IIf(IsDBNull(DTRDetalleFacturaTemporal("pvp")), 0, DTRDetalleFacturaTemporal("pvp"))
                         If Not impuestoIncluido Then precioCajaSalon -= IIf(IsDBNull(DTRDetalleFacturaTemporal("impuesto")), 0, DTRDetalleFacturaTemporal("impuesto"))
 
-                        consCorreccion = "cantidad=" & precioCajaSalon & ","
+                        consCorreccion = "cantidad=" & precioCajaSalon.ToString.Replace(",", ".") & ","
                         consCorreccion &= "unidades=" & IIf(IsDBNull(DTRDetalleFacturaTemporal("unidades")), 0, DTRDetalleFacturaTemporal("unidades")) & ","
-                        consCorreccion &= "impuestoImporte=" & IIf(IsDBNull(DTRDetalleFacturaTemporal("impuesto")), 0, DTRDetalleFacturaTemporal("impuesto")) & ","
+                        consCorreccion &= "impuestoImporte=" & IIf(IsDBNull(DTRDetalleFacturaTemporal("impuesto")), 0, DTRDetalleFacturaTemporal("impuesto")).ToString.Replace(",", ".") & ","
                     Else
                         Dim unidades As Double = IIf(IsDBNull(DTRDetalleFacturaTemporal("unidades")), 0, DTRDetalleFacturaTemporal("unidades"))
                         Dim impuesto As Double = ObtenerValorImpuesto(impuestoIncluido, precioCajaSalon * unidades, DTRDetalleFacturaTemporal("impuesto"))
-                        consCorreccion = "cantidad=" & precioCajaSalon * unidades & ","
+                        consCorreccion = "cantidad=" & (precioCajaSalon * unidades).ToString.Replace(",", ".") & ","
                         consCorreccion &= "unidades=" & IIf(IsDBNull(DTRDetalleFacturaTemporal("unidades")), 0, DTRDetalleFacturaTemporal("unidades")) & ","
-                        consCorreccion &= "impuestoImporte=" & impuesto & ","
-                        consCorreccion &= "precioVentaNeto=" & precioCajaSalon & ","
+                        consCorreccion &= "impuestoImporte=" & impuesto.ToString.Replace(",", ".") & ","
+                        consCorreccion &= "precioVentaNeto=" & precioCajaSalon.ToString.Replace(",", ".") & ","
                     End If
                 Else
                     Dim precioCajaSalon As Double = IIf(IsDBNull(DTRDetalleFacturaTemporal("pvp")), 0, DTRDetalleFacturaTemporal("pvp"))
                     If Not impuestoIncluido Then precioCajaSalon -= IIf(IsDBNull(DTRDetalleFacturaTemporal("impuesto")), 0, DTRDetalleFacturaTemporal("impuesto"))
 
-                    consCorreccion = "cantidad=" & precioCajaSalon & ","
+                    consCorreccion = "cantidad=" & precioCajaSalon.ToString.Replace(",", ".") & ","
                     consCorreccion &= "unidades=" & IIf(IsDBNull(DTRDetalleFacturaTemporal("unidades")), 0, DTRDetalleFacturaTemporal("unidades")) & ","
-                    consCorreccion &= "impuestoImporte=" & IIf(IsDBNull(DTRDetalleFacturaTemporal("impuesto")), 0, DTRDetalleFacturaTemporal("impuesto")) & ","
+                    consCorreccion &= "impuestoImporte=" & IIf(IsDBNull(DTRDetalleFacturaTemporal("impuesto")), 0, DTRDetalleFacturaTemporal("impuesto")).ToString.Replace(",", ".") & ","
                 End If
 
                 Update_BD_Local("DetalleFactura", consCorreccion, "", False, "numventa=" & numventa & " and codComanda='" & DTRDetalleFacturaTemporal.Item("referencia").ToString.Replace("'", "''") & "'", False, "", "", "", -1)
@@ -51,29 +51,29 @@ Partial Public Class ComprobarComandas
 
                 Dim descripcionArticulo = ""
                 descripcionArticulo = "codArticulo=" & DTRDetalleFacturaTemporal.Item("referencia") & ","
-                descripcionArticulo &= "descripcionArticulo=" & DTRDetalleFacturaTemporal.Item("descripcionArticulo") & ","
+                descripcionArticulo &= "descripcionArticulo='" & Replace(DTRDetalleFacturaTemporal.Item("descripcionArticulo").ToString, "'", "''") & "',"
 
                 If usarPreciosSalonesMesas Then
                     Dim precioCajaSalon As Double = ObtenerPrecioSalon(DTRDetalleFacturaTemporal.Item("referencia"), codSalon)
                     If precioCajaSalon = -1 Then
                         precioCajaSalon = IIf(IsDBNull(DTRDetalleFacturaTemporal("pvp")), 0, DTRDetalleFacturaTemporal("pvp"))
                         If Not impuestoIncluido Then precioCajaSalon -= IIf(IsDBNull(DTRDetalleFacturaTemporal("impuesto")), 0, DTRDetalleFacturaTemporal("impuesto"))
-                        descripcionArticulo &= "cantidad=" & precioCajaSalon & ","
-                        descripcionArticulo &= "impuestoImporte=" & DTRDetalleFacturaTemporal.Item("impuesto") & ","
-                        descripcionArticulo &= "precioVentaNeto=" & DTRDetalleFacturaTemporal.Item("codigoArticulo") & ","
+                        descripcionArticulo &= "cantidad=" & precioCajaSalon.ToString.Replace(",", ".") & ","
+                        descripcionArticulo &= "impuestoImporte=" & DTRDetalleFacturaTemporal.Item("impuesto").ToString.Replace(",", ".") & ","
+                        descripcionArticulo &= "precioVentaNeto=" & precioCajaSalon.ToString.Replace(",", ".") & ","
                     Else
                         Dim unidades As Double = IIf(IsDBNull(DTRDetalleFacturaTemporal("unidades")), 0, DTRDetalleFacturaTemporal("unidades"))
                         Dim impuesto As Double = ObtenerValorImpuesto(impuestoIncluido, precioCajaSalon * unidades, DTRDetalleFacturaTemporal("impuesto"))
-                        descripcionArticulo &= "cantidad=" & precioCajaSalon * unidades & ","
-                        descripcionArticulo &= "impuestoImporte=" & impuesto & ","
-                        descripcionArticulo &= "precioVentaNeto=" & precioCajaSalon & ","
+                        descripcionArticulo &= "cantidad=" & (precioCajaSalon * unidades).ToString.Replace(",", ".") & ","
+                        descripcionArticulo &= "impuestoImporte=" & impuesto.ToString.Replace(",", ".") & ","
+                        descripcionArticulo &= "precioVentaNeto=" & precioCajaSalon.ToString.Replace(",", ".") & ","
                     End If
                 Else
                     Dim precioCajaSalon As Double = IIf(IsDBNull(DTRDetalleFacturaTemporal("pvp")), 0, DTRDetalleFacturaTemporal("pvp"))
                     If Not impuestoIncluido Then precioCajaSalon -= IIf(IsDBNull(DTRDetalleFacturaTemporal("impuesto")), 0, DTRDetalleFacturaTemporal("impuesto"))
-                    descripcionArticulo &= "cantidad=" & precioCajaSalon & ","
-                    descripcionArticulo &= "impuestoImporte=" & DTRDetalleFacturaTemporal.Item("impuesto") & ","
-                    descripcionArticulo &= "precioVentaNeto=" & DTRDetalleFacturaTemporal.Item("codigoArticulo") & ","
+                    descripcionArticulo &= "cantidad=" & precioCajaSalon.ToString.Replace(",", ".") & ","
+                    descripcionArticulo &= "impuestoImporte=" & DTRDetalleFacturaTemporal.Item("impuesto").ToString.Replace(",", ".") & ","
+                    descripcionArticulo &= "precioVentaNeto=" & precioCajaSalon.ToString.Replace(",", ".") & ","
                 End If
 
                 descripcionArticulo &= "numventa=" & numventa & ","
@@ -81,11 +81,11 @@ Partial Public Class ComprobarComandas
                 descripcionArticulo &= "codigoArticulo=" & DTRDetalleFacturaTemporal.Item("codigoArticulo") & ","
                 descripcionArticulo &= "codSalon=" & DTRDetalleFacturaTemporal.Item("codSalon") & ","
                 descripcionArticulo &= "unidades=" & DTRDetalleFacturaTemporal.Item("unidades") & ","
-                descripcionArticulo &= "impuesto=" & DTRDetalleFacturaTemporal.Item("impuesto") & ","
+                descripcionArticulo &= "impuesto=" & DTRDetalleFacturaTemporal.Item("impuesto").ToString.Replace(",", ".") & ","
                 descripcionArticulo &= "codCamarero=" & DTRDetalleFacturaTemporal.Item("codCamarero") & ","
                 descripcionArticulo &= "fecha=" & DTRDetalleFacturaTemporal.Item("fecha") & ","
                 descripcionArticulo &= "hora=" & DTRDetalleFacturaTemporal.Item("hora") & ","
-                descripcionArticulo &= "observaciones=" & DTRDetalleFacturaTemporal.Item("observaciones") & ","
+                descripcionArticulo &= "observaciones='" & Replace(DTRDetalleFacturaTemporal.Item("observaciones").ToString, "'", "''") & "',"
                 descripcionArticulo &= "codFamilia=" & DTRDetalleFacturaTemporal.Item("codFamilia") & ","
                 descripcionArticulo &= "codSubfamilia=" & DTRDetalleFacturaTemporal.Item("codSubfamilia") & ","
                 descripcionArticulo &= "orden=" & DTRDetalleFacturaTemporal.Item("orden") & ","

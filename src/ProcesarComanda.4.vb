@@ -26,7 +26,7 @@ Partial Public Class ProcesarComanda
                 If PERMITIR_SELECCION_CAMARERO_COMANDA Then
                     Dim precioSalon As Double = ObtenerPrecioSalon(drDetalleComandaTemp.Item("codigo"), codSalon)
                     If precioSalon > -1 Then
-                        consulta = "SELECT * FROM detallefacturatemp WHERE ImporteSinIVADetalleFacturaTemp = '" & precioSalon.ToString().Replace(",", ".") & "' AND numventadetallefacturatemp = '" & numventa & "' AND idallineadtallefactemp = '" & drDetalleComandaTemp.Item("codigo") & "'" & " AND idmesadetallefacturatemp = " & drDetalleComandaTemp.Item("codmesa")
+                        consulta = "SELECT * FROM detallefacturatemp WHERE ImporteSinIVADetalleFacturaTemp = '" & precioSinImp.ToString().Replace(",", ".") & "' AND numventadetallefacturatemp = '" & numventa & "' AND idallineadtallefactemp = '" & drDetalleComandaTemp.Item("codigo") & "'" & " AND idmesadetallefacturatemp = " & drDetalleComandaTemp.Item("codmesa")
                     End If
                 End If
             End If
@@ -40,56 +40,56 @@ Partial Public Class ProcesarComanda
                     Dim precioSalon As Double = ObtenerPrecioSalon(drDetalleComandaTemp.Item("codigo"), codSalon)
                     If precioSalon = -1 Then
                         If impuestoIncluido Then
-                            Dim prec As Double = If(IsDBNull(drDetalleComandaTemp.Item("precio")), 0, drDetalleComandaTemp.Item("precio"))
+                            Dim prec As Double = If(IsDBNull(drDetalleComandaTemp.Item("precio")), 0, drDetalleComandaTemp.Item("precio")) * If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad"))
                             Dim importeIva As Double = ObtenerValorImpuesto(impuestoIncluido, prec, drDetalleComandaTemp.Item("porcentaje"))
-                            qry = "UnidadesDetalleFacturaTemp = '" & prec & "', "
+                            qry = "UnidadesDetalleFacturaTemp = '" & prec.ToString().Replace(",", ".") & "', "
                             qry = qry & "Total = '" & If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad")) & "', "
-                            qry += "ImporteIvaDetalleFacturaTemp = '" & importeIva & "', "
+                            qry += "ImporteIvaDetalleFacturaTemp = '" & importeIva.ToString().Replace(",", ".") & "', "
                         Else
                             Dim precio As Double = drDetalleComandaTemp.Item("cantidad")
                             Dim porcentaje As Double = drDetalleComandaTemp.Item("precio") / (1 + drDetalleComandaTemp.Item("porcentaje") / 100)
                             Dim importeNoSinIva = porcentaje * precio
                             Dim importeIva As Double = ObtenerValorImpuesto(impuestoIncluido, importeNoSinIva, drDetalleComandaTemp.Item("porcentaje"))
-                            qry = "UnidadesDetalleFacturaTemp = '" & importeNoSinIva & "', "
+                            qry = "UnidadesDetalleFacturaTemp = '" & importeNoSinIva.ToString().Replace(",", ".") & "', "
                             qry += "Total = '" & precio & "', "
-                            qry += "ImporteIvaDetalleFacturaTemp = '" & importeIva & "', "
-                            qry += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje & "', "
+                            qry += "ImporteIvaDetalleFacturaTemp = '" & importeIva.ToString().Replace(",", ".") & "', "
+                            qry += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje.ToString().Replace(",", ".") & "', "
                         End If
                     Else
                         If impuestoIncluido Then
                             Dim cantidad As Double = If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad"))
                             Dim ImporteIva As Double = ObtenerValorImpuesto(impuestoIncluido, precioSalon * cantidad, drDetalleComandaTemp.Item("porcentaje"))
-                            qry = "UnidadesDetalleFacturaTemp = '" & precioSalon * cantidad & "', "
+                            qry = "UnidadesDetalleFacturaTemp = '" & (precioSalon * cantidad).ToString().Replace(",", ".") & "', "
                             qry = qry & "Total = '" & If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad")) & "', "
-                            qry += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva & "', "
-                            qry += "ImporteSinIVADetalleFacturaTemp = '" & precioSalon & "', "
+                            qry += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva.ToString().Replace(",", ".") & "', "
+                            qry += "ImporteSinIVADetalleFacturaTemp = '" & precioSalon.ToString().Replace(",", ".") & "', "
                         Else
                             Dim porc As Double = drDetalleComandaTemp.Item("cantidad")
                             Dim porcentaje As Double = drDetalleComandaTemp.Item("precio") / (1 + drDetalleComandaTemp.Item("porcentaje") / 100)
                             Dim cant As Double = porcentaje * porc
                             Dim ImporteIva As Double = ObtenerValorImpuesto(impuestoIncluido, cant, drDetalleComandaTemp.Item("porcentaje"))
-                            qry = "UnidadesDetalleFacturaTemp = '" & cant & "', "
+                            qry = "UnidadesDetalleFacturaTemp = '" & cant.ToString().Replace(",", ".") & "', "
                             qry += "Total = '" & porc & "', "
-                            qry += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva & "', "
-                            qry += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje & "', "
+                            qry += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva.ToString().Replace(",", ".") & "', "
+                            qry += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje.ToString().Replace(",", ".") & "', "
                         End If
                     End If
                 Else
                     If impuestoIncluido Then
-                        Dim prec As Double = If(IsDBNull(drDetalleComandaTemp.Item("precio")), 0, drDetalleComandaTemp.Item("precio"))
+                        Dim prec As Double = If(IsDBNull(drDetalleComandaTemp.Item("precio")), 0, drDetalleComandaTemp.Item("precio")) * If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad"))
                         Dim importeIva As Double = ObtenerValorImpuesto(impuestoIncluido, prec, drDetalleComandaTemp.Item("porcentaje"))
-                        qry = "UnidadesDetalleFacturaTemp = '" & prec & "', "
+                        qry = "UnidadesDetalleFacturaTemp = '" & prec.ToString().Replace(",", ".") & "', "
                         qry = qry & "Total = '" & If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad")) & "', "
-                        qry += "ImporteIvaDetalleFacturaTemp = '" & importeIva & "', "
+                        qry += "ImporteIvaDetalleFacturaTemp = '" & importeIva.ToString().Replace(",", ".") & "', "
                     Else
                         Dim precio As Double = drDetalleComandaTemp.Item("cantidad")
                         Dim porcentaje As Double = drDetalleComandaTemp.Item("precio") / (1 + drDetalleComandaTemp.Item("porcentaje") / 100)
                         Dim cant As Double = porcentaje * precio
                         Dim importeIva As Double = ObtenerValorImpuesto(impuestoIncluido, cant, drDetalleComandaTemp.Item("porcentaje"))
-                        qry = "UnidadesDetalleFacturaTemp = '" & cant & "', "
+                        qry = "UnidadesDetalleFacturaTemp = '" & cant.ToString().Replace(",", ".") & "', "
                         qry += "Total = '" & precio & "', "
-                        qry += "ImporteIvaDetalleFacturaTemp = '" & importeIva & "', "
-                        qry += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje & "', "
+                        qry += "ImporteIvaDetalleFacturaTemp = '" & importeIva.ToString().Replace(",", ".") & "', "
+                        qry += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje.ToString().Replace(",", ".") & "', "
                     End If
                 End If
                 Dim res As Integer = GFunciones.Update_BD_Local("detallefacturatemp", qry, "", False, "numventadetallefacturatemp = '" & numventa & "' AND idallineadtallefactemp = '" & drDetalleComandaTemp.Item("codigo") & "'" & " AND idmesadetallefacturatemp=" & drDetalleComandaTemp.Item("codmesa"), False, "", "", "", -1)
@@ -105,53 +105,53 @@ Partial Public Class ProcesarComanda
                     If precioSalon = -1 Then
                         If impuestoIncluido Then
                             Dim prec As Double = If(IsDBNull(drDetalleComandaTemp.Item("precio")), 0, drDetalleComandaTemp.Item("precio"))
-                            Dim ImporteIva As Double = ObtenerValorImpuesto(impuestoIncluido, prec, drDetalleComandaTemp.Item("porcentaje"))
+                            Dim ImporteIva As Double = ObtenerValorImpuesto(impuestoIncluido, prec * If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad")), drDetalleComandaTemp.Item("porcentaje"))
                             ' si impuesto incluido el importe sin iva es el mismo que el precio
-                            sql += "PrecioUnitarioDetalleFacturaTemp = '" & (prec) & "', "
-                            sql += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva & "', "
-                            sql += "ImporteSinIVADetalleFacturaTemp = '" & drDetalleComandaTemp.Item("precio") & "', "
+                            sql += "PrecioUnitarioDetalleFacturaTemp = '" & (prec).ToString().Replace(",", ".") & "', "
+                            sql += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva.ToString().Replace(",", ".") & "', "
+                            sql += "ImporteSinIVADetalleFacturaTemp = '" & drDetalleComandaTemp.Item("precio").ToString().Replace(",", ".") & "', "
                         Else
                             Dim precio As Double = drDetalleComandaTemp.Item("cantidad")
                             Dim porcentaje As Double = drDetalleComandaTemp.Item("precio") / (1 + drDetalleComandaTemp.Item("porcentaje") / 100)
                             Dim cant As Double = porcentaje * precio
                             Dim importeIva As Double = ObtenerValorImpuesto(impuestoIncluido, cant, drDetalleComandaTemp.Item("porcentaje"))
-                            sql += "UnidadesDetalleFacturaTemp = '" & (cant) & "', "
-                            sql += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje & "', "
-                            sql += "ImporteIvaDetalleFacturaTemp = '" & importeIva & "', "
+                            sql += "UnidadesDetalleFacturaTemp = '" & (cant).ToString().Replace(",", ".") & "', "
+                            sql += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje.ToString().Replace(",", ".") & "', "
+                            sql += "ImporteIvaDetalleFacturaTemp = '" & importeIva.ToString().Replace(",", ".") & "', "
                         End If
                     Else
                         If impuestoIncluido Then
                             Dim cantidad As Double = If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad"))
                             Dim ImporteIva As Double = ObtenerValorImpuesto(impuestoIncluido, precioSalon * cantidad, drDetalleComandaTemp.Item("porcentaje"))
-                            sql += "PrecioUnitarioDetalleFacturaTemp = '" & (precioSalon * cantidad) & "', "
-                            sql += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva & "', "
-                            sql += "ImporteSinIVADetalleFacturaTemp = '" & precioSalon & "', "
+                            sql += "PrecioUnitarioDetalleFacturaTemp = '" & precioSalon.ToString().Replace(",", ".") & "', "
+                            sql += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva.ToString().Replace(",", ".") & "', "
+                            sql += "ImporteSinIVADetalleFacturaTemp = '" & precioSalon.ToString().Replace(",", ".") & "', "
                         Else
                             Dim precio As Double = drDetalleComandaTemp.Item("cantidad")
                             Dim porcentaje As Double = drDetalleComandaTemp.Item("precio") / (1 + drDetalleComandaTemp.Item("porcentaje") / 100)
                             Dim cant As Double = porcentaje * precio
                             Dim importeIva As Double = ObtenerValorImpuesto(impuestoIncluido, cant, drDetalleComandaTemp.Item("porcentaje"))
-                            sql += "UnidadesDetalleFacturaTemp = '" & (cant) & "', "
-                            sql += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje & "', "
-                            sql += "ImporteIvaDetalleFacturaTemp = '" & importeIva & "', "
+                            sql += "UnidadesDetalleFacturaTemp = '" & (cant).ToString().Replace(",", ".") & "', "
+                            sql += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje.ToString().Replace(",", ".") & "', "
+                            sql += "ImporteIvaDetalleFacturaTemp = '" & importeIva.ToString().Replace(",", ".") & "', "
                         End If
                     End If
                 Else
                     If impuestoIncluido Then
                         Dim prec As Double = If(IsDBNull(drDetalleComandaTemp.Item("precio")), 0, drDetalleComandaTemp.Item("precio"))
-                        Dim ImporteIva As Double = ObtenerValorImpuesto(impuestoIncluido, prec, drDetalleComandaTemp.Item("porcentaje"))
+                        Dim ImporteIva As Double = ObtenerValorImpuesto(impuestoIncluido, prec * If(IsDBNull(drDetalleComandaTemp.Item("cantidad")), 0, drDetalleComandaTemp.Item("cantidad")), drDetalleComandaTemp.Item("porcentaje"))
                         ' si impuesto incluido el importe sin iva es el mismo que el precio
-                        sql += "PrecioUnitarioDetalleFacturaTemp = '" & prec & "', "
-                        sql += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva & "', "
-                        sql += "ImporteSinIVADetalleFacturaTemp = '" & drDetalleComandaTemp.Item("precio") & "', "
+                        sql += "PrecioUnitarioDetalleFacturaTemp = '" & prec.ToString().Replace(",", ".") & "', "
+                        sql += "ImporteIvaDetalleFacturaTemp = '" & ImporteIva.ToString().Replace(",", ".") & "', "
+                        sql += "ImporteSinIVADetalleFacturaTemp = '" & drDetalleComandaTemp.Item("precio").ToString().Replace(",", ".") & "', "
                     Else
                         Dim precio As Double = drDetalleComandaTemp.Item("cantidad")
                         Dim porcentaje As Double = drDetalleComandaTemp.Item("precio") / (1 + drDetalleComandaTemp.Item("porcentaje") / 100)
                         Dim cant As Double = porcentaje * precio
                         Dim importeIva As Double = ObtenerValorImpuesto(impuestoIncluido, cant, drDetalleComandaTemp.Item("porcentaje"))
-                        sql += "UnidadesDetalleFacturaTemp = '" & (cant) & "', "
-                        sql += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje & "', "
-                        sql += "ImporteIvaDetalleFacturaTemp = '" & importeIva & "', "
+                        sql += "UnidadesDetalleFacturaTemp = '" & (cant).ToString().Replace(",", ".") & "', "
+                        sql += "ImporteSinIVADetalleFacturaTemp = '" & porcentaje.ToString().Replace(",", ".") & "', "
+                        sql += "ImporteIvaDetalleFacturaTemp = '" & importeIva.ToString().Replace(",", ".") & "', "
                     End If
                 End If
                 sql += "numventadetallefacturatemp = '" & numventa & "', "
@@ -160,12 +160,12 @@ Partial Public Class ProcesarComanda
                 sql += "ivadetallefacturatemp = '" & drDetalleComandaTemp.Item("iva") & "', "
                 sql += "Total = '" & drDetalleComandaTemp.Item("cantidad") & "', "
                 sql += "porcentajeivadetallefacturatemp = '" & drDetalleComandaTemp.Item("porcentaje") & "', "
-                sql += "Descripcion = '" & drDetalleComandaTemp.Item("descripcion") & "', "
+                sql += "Descripcion = '" & Replace(drDetalleComandaTemp.Item("descripcion").ToString, "'", "''") & "', "
                 sql += "Servido = '" & drDetalleComandaTemp.Item("servido") & "', "
                 sql += "codigoclientedetallefacturatemp = '" & drDetalleComandaTemp.Item("codigocliente") & "', "
                 sql += "camarerodetallefacturatemp = '" & drDetalleComandaTemp.Item("camarero") & "', "
                 sql += "comensalesdetallefacturatemp = '" & drDetalleComandaTemp.Item("comensales") & "', "
-                sql += "observacionesdetallefacturatemp = '" & drDetalleComandaTemp.Item("observaciones") & "', "
+                sql += "observacionesdetallefacturatemp = '" & Replace(drDetalleComandaTemp.Item("observaciones").ToString, "'", "''") & "', "
                 sql += "horadetallefacturatemp = '" & drDetalleComandaTemp.Item("hora") & "', "
                 sql += "fechadetallefacturatemp = '" & drDetalleComandaTemp.Item("fecha") & "', "
                 sql += "zonadetallefacturatemp = '" & obtenerZonaXcodigo(drDetalleComandaTemp.Item("codigo")) & "', "
