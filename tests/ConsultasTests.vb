@@ -1,4 +1,4 @@
-''' <summary>The lookups that the jobs rest on.</summary>
+''' <summary>The lookups that printing, totals, line sync and cancelling rest on.</summary>
 Public Class ConsultasTests
     Inherits BaseDatos
 
