@@ -108,8 +108,6 @@ Partial Public Class ComprobarComandas
     End Sub
 
     Sub ActualizarTotalesCabecera(NumVentaPD As Long)
-        Dim tags As String = "<>"
-        Dim slash As String = "</>"
         Dim Consulta As String
         ' With no detail rows, SUM returns NULL, which is written as 0 below.
         Consulta = "select SUM(base1) base1,SUM(iva1) iva1,SUM(total1) total1,SUM(Base2) base2,SUM(Iva2) iva2,SUM(total2) total2,SUM(Base3) base3,SUM(iva3) iva3,SUM(total3) total3,SUM(propina) as propina from detallesventas where numVenta=" & NumVentaPD
